@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AspCompat="true" AutoEventWireup="false" CodeFile="DD215_Report_PDF.aspx.vb" Inherits="DD215_Report_PDF" %>
+<%@ Page Language="VB" AspCompat="true" AutoEventWireup="false" CodeBehind="DD215_Report_PDF.aspx.vb" Inherits="DD215_Report_PDF" %>
 
 <!DOCTYPE html PUBLIC "-//W3C//DTD XHTML 1.0 Transitional//EN" "http://www.w3.org/TR/xhtml1/DTD/xhtml1-transitional.dtd">
 

@@ -1,5 +1,5 @@
 Imports System.Data.OleDb
-Partial Class DD215_Report_PDF
+Partial Public Class DD215_Report_PDF
     Inherits System.Web.UI.Page
 
     Protected WithEvents Head1 As System.Web.UI.HtmlControls.HtmlHead

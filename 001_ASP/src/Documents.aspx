@@ -1,5 +1,5 @@
 <%@ Page Language="VB" AutoEventWireup="false" AspCompat="true" Debug="true" Inherits="Documents"
-    CodeFile="Documents.aspx.vb" %>
+    CodeBehind="Documents.aspx.vb" %>
 
 <!DOCTYPE html PUBLIC "-//W3C//DTD XHTML 1.0 Transitional//EN" "http://www.w3.org/TR/xhtml1/DTD/xhtml1-transitional.dtd">
 

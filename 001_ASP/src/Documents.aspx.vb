@@ -1,7 +1,7 @@
 Imports System.Data
 Imports System.Text.RegularExpressions
 
-Partial Class Documents
+Partial Public Class Documents
     Inherits System.Web.UI.Page
 
     Protected WithEvents fileUploadDocument As System.Web.UI.WebControls.FileUpload

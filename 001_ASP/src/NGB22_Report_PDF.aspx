@@ -1,4 +1,4 @@
-<%@ Page AspCompat="True" Language="VB" AutoEventWireup="false" CodeFile="NGB22_Report_PDF.aspx.vb" Inherits="NGB22_Report_PDF" %>
+<%@ Page AspCompat="True" Language="VB" AutoEventWireup="false" CodeBehind="NGB22_Report_PDF.aspx.vb" Inherits="NGB22_Report_PDF" %>
 
 <!DOCTYPE html PUBLIC "-//W3C//DTD XHTML 1.0 Transitional//EN" "http://www.w3.org/TR/xhtml1/DTD/xhtml1-transitional.dtd">
 

@@ -1,4 +1,4 @@
-<%@ Page AspCompat="true" Language="VB" AutoEventWireup="false" CodeFile="TestAuthentication.aspx.vb" Inherits="TestAuthentication" %>
+<%@ Page AspCompat="true" Language="VB" AutoEventWireup="false" CodeBehind="TestAuthentication.aspx.vb" Inherits="TestAuthentication" %>
 
 <!DOCTYPE html PUBLIC "-//W3C//DTD XHTML 1.0 Transitional//EN" "http://www.w3.org/TR/xhtml1/DTD/xhtml1-transitional.dtd">
 

@@ -1,4 +1,4 @@
-Partial Class test
+Partial Public Class test
     Inherits System.Web.UI.Page
 
     ''' <summary>
