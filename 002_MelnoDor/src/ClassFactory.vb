@@ -33,10 +33,10 @@ Public Class ClassFactory
     Dim oCurrentUserBO As UserServicesBO.CurrentUserBO
     Dim sException As String
 
-    oCurrentUserBO = System.Web.HttpContext.Current.Server.CreateObject("UserServicesBO.CurrentUserBO")
+    oCurrentUserBO = CreateObject("UserServicesBO.CurrentUserBO")
 
     If moCurrentUser Is Nothing Then
-      moCurrentUser = New User(moRequest.LogonUserIdentity.Name, CMSWebServicesConnection())
+      moCurrentUser = New User(moRequest.ServerVariables("LOGON_USER"), CMSWebServicesConnection())
     End If
 
     'Must use this form.  Frequently SessionKey = nothing
@@ -73,7 +73,7 @@ Public Class ClassFactory
     Dim oDD214 As DD214
 
     oDD214 = New DD214(CurrentUser(), DischargesConnection())
-    oDD214.DD214BO = System.Web.HttpContext.Current.Server.CreateObject("DischargesBO.DD214BO")
+    oDD214.DD214BO = CreateObject("DischargesBO.DD214BO")
     Return oDD214
   End Function
 
@@ -81,7 +81,7 @@ Public Class ClassFactory
     Dim oDD214 As DD214
 
     oDD214 = New DD214(CurrentUser(), DischargesConnection(), lID)
-    oDD214.DD214BO = System.Web.HttpContext.Current.Server.CreateObject("DischargesBO.DD214BO")
+    oDD214.DD214BO = CreateObject("DischargesBO.DD214BO")
     Return oDD214
   End Function
 
@@ -109,7 +109,7 @@ Public Class ClassFactory
     Dim oNGB22 As NGB22
 
     oNGB22 = New NGB22(CurrentUser(), DischargesConnection())
-    oNGB22.NGB22BO = System.Web.HttpContext.Current.Server.CreateObject("DischargesBO.NGB22BO")
+    oNGB22.NGB22BO = CreateObject("DischargesBO.NGB22BO")
     Return oNGB22
   End Function
 
@@ -118,7 +118,7 @@ Public Class ClassFactory
 
     oNGB22 = New NGB22(CurrentUser(), DischargesConnection())
     With oNGB22
-      .NGB22BO = System.Web.HttpContext.Current.Server.CreateObject("DischargesBO.NGB22BO")
+      .NGB22BO = CreateObject("DischargesBO.NGB22BO")
       .FetchByID(lNGB22ID)
     End With
     Return oNGB22
@@ -129,7 +129,7 @@ Public Class ClassFactory
 
     oDA4836 = New DA4836(CurrentUser(), DischargesConnection())
     With oDA4836
-      .DA4836BO = System.Web.HttpContext.Current.Server.CreateObject("DischargesBO.DA4836BO")
+      .DA4836BO = CreateObject("DischargesBO.DA4836BO")
       .FetchByID(lDA4836ID)
     End With
     Return oDA4836
