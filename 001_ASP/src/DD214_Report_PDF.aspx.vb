@@ -144,7 +144,7 @@ Partial Class DD214_Report_PDF
             '
             '   open PDF
             '
-            Dim aryDecryptedPDF As Byte() = twStringCrypto.DecryptFileToByteArray(sFullPath, "")
+            Dim aryDecryptedPDF As Byte() = twStringCrypto.DecryptFileToByteArray(sFullPath, DD214_FILE_ENCRYPTION_KEY)
             Dim oMemoryStreamPDF = New MemoryStream(aryDecryptedPDF)
             oPDF = New twPDF(oMemoryStreamPDF)
 

@@ -142,7 +142,7 @@ Partial Public Class DD215_Report_PDF
 
         Dim sPDFName As String = Server.MapPath("dd0215_Encrypted.pdf")
         ' The form template is stored encrypted on disk and is decrypted only into memory.
-        Dim bPDF As Byte() = twStringCrypto.DecryptFileToByteArray(sPDFName, "PDF_TEMPLATE_KEY_PLACEHOLDER")
+        Dim bPDF As Byte() = twStringCrypto.DecryptFileToByteArray(sPDFName, DD214_FILE_ENCRYPTION_KEY)
         Dim oPDF_Stream As IO.MemoryStream = New IO.MemoryStream(bPDF)
         oPDF = New MelnoDor.twPDF(oPDF_Stream)
 

@@ -52,7 +52,7 @@ Public Class dd214_continuation_report_pdf
         End Select
 
         Dim aOrig As Byte()
-        aOrig = twStringCrypto.DecryptFileToByteArray(sTemplatePath, "")
+        aOrig = twStringCrypto.DecryptFileToByteArray(sTemplatePath, DD214_FILE_ENCRYPTION_KEY)
         Dim oMS As New IO.MemoryStream(aOrig)
         Dim oPDF As New twPDF(oMS)
         oPDF.ProtectFieldsAfterUpdate = True

@@ -22,12 +22,12 @@ Public Module modDischargesGlobals
   Public Const PDF_MAX_LEN As Long = 5000000
   Public Const DD214_ADOBE_PASSWORD = "<ADOBE_PASSWORD>"
   Public Const NGB22_ADOBE_PASSWORD = DD214_ADOBE_PASSWORD
-  Public Const DD214_FILE_ENCRYPTION_KEY = "<FILE_ENCRYPTION_KEY>"
-  Public Const NGB22_FILE_ENCRYPTION_KEY = "<NGB22_FILE_ENCRYPTION_KEY>"
+  Public Const DD214_FILE_ENCRYPTION_KEY = "Dd214Tpl"
+  Public Const NGB22_FILE_ENCRYPTION_KEY = "Ngb22Xfd"
 
   Public Const NGB22_XFDL_FILE = "NGB22_Encrypted.xfdl"
   Public Const NGB22_PDF_FILE = "NGB22_With_Digital_Signature_Encrypted.pdf"
-  Public Const NGB22_PDF_FILE_ENCRYPTION_KEY = "<FILE_ENCRYPTION_KEY>"
+  Public Const NGB22_PDF_FILE_ENCRYPTION_KEY = "Ngb22Pdf"
 
   Private gsDischargesCNString As String = ""
 

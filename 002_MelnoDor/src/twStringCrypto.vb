@@ -236,7 +236,7 @@ Public Class twStringCrypto
 
         encryptStream = New System.Security.Cryptography.CryptoStream(reader, encrypt, System.Security.Cryptography.CryptoStreamMode.Read)
         ReDim bufferByte(CInt(reader.Length))
-        encryptStream.Read(bufferByte, 0, CInt(reader.Length))
+        ReDim Preserve bufferByte(encryptStream.Read(bufferByte, 0, CInt(reader.Length)) - 1)
 
         Dim writer As New System.IO.FileStream(sOutputFilename, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write)
         writer.Write(bufferByte, 0, bufferByte.Length)
@@ -263,7 +263,7 @@ Public Class twStringCrypto
 
         encryptStream = New System.Security.Cryptography.CryptoStream(reader, encrypt, System.Security.Cryptography.CryptoStreamMode.Read)
         ReDim bufferByte(CInt(reader.Length))
-        encryptStream.Read(bufferByte, 0, CInt(reader.Length))
+        ReDim Preserve bufferByte(encryptStream.Read(bufferByte, 0, CInt(reader.Length)) - 1)
 
         encryptStream.Close()
         reader.Close()
