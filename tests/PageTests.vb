@@ -16,6 +16,8 @@ Public Class PageTests
     ' The PDF the page wrote, without the zero bytes after it, opened with its owner password.
     Private Shared Function OpenPDF(ByVal oResponse As HttpResponseMessage, ByVal sOwnerPassword As String) As PdfDocument
         Assert.Equal("application/pdf", oResponse.Content.Headers.ContentType.MediaType)
+        ' PDFsharp here needs the font resolver that the PDF4NET stand-in sets up.
+        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(O2S.Components.PDF4NET.PDFDocument).TypeHandle)
         Dim aData() As Byte = oResponse.Content.ReadAsByteArrayAsync().Result
         Dim iEnd As Integer = Text.Encoding.ASCII.GetString(aData).LastIndexOf("%%EOF") + 5
         Dim aPDF(iEnd - 1) As Byte

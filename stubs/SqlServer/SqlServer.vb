@@ -60,6 +60,7 @@ Class Session
                     Case 16 : Login(aData, oOut)
                     Case 1 : Batch(aData, oOut)
                     Case 3 : Rpc(aData, oOut)
+                    Case 6 : oOut.Done(&HFD, &H20, 0) ' attention: acknowledged
                     Case Else : oOut.Done(&HFD, 0, 0)
                 End Select
                 Send(oOut.ToArray())
