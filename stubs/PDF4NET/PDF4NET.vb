@@ -93,11 +93,7 @@ Namespace Forms
             moField = oField
         End Sub
 
-        Public Property Value As String
-            Get
-                If TypeOf moField Is PdfTextField Then Return CType(moField, PdfTextField).Text
-                Return Convert.ToString(moField.Value)
-            End Get
+        Public WriteOnly Property Value As String
             Set(ByVal sValue As String)
                 If TypeOf moField Is PdfTextField Then
                     CType(moField, PdfTextField).Text = sValue
@@ -107,10 +103,7 @@ Namespace Forms
             End Set
         End Property
 
-        Public Property [ReadOnly] As Boolean
-            Get
-                Return moField.ReadOnly
-            End Get
+        Public WriteOnly Property [ReadOnly] As Boolean
             Set(ByVal bValue As Boolean)
                 moField.ReadOnly = bValue
             End Set
