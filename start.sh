@@ -11,6 +11,7 @@ export MONO_REGISTRY_PATH=${MONO_REGISTRY_PATH:-$root/stubs/registry} MONO_IOMAP
 export DISCHARGES_BO_CN="Server=127.0.0.1,$SQL_PORT;Database=Discharges;User ID=discharges;Password=discharges"
 data=${DATA_DIR:-$root/run/data}
 run=$(mktemp -d "${TMPDIR:-/tmp}/discharges.XXXXXX")
+chmod 755 "$run" # started by root, nginx's workers run as nobody and spool bodies and answers here
 [ -n "$NO_BUILD" ] || dotnet build "$root/Discharges.slnx" -v q -nologo >/dev/null
 mkdir -p "$data"
 trap 'kill $(jobs -p) 2>/dev/null; wait; rm -rf "$run"' EXIT

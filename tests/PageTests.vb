@@ -33,7 +33,7 @@ Public Class PageTests
     <Fact>
     Public Sub TestPageShowsTheTime()
         Dim sPage As String = moSite.Page("test.aspx")
-        Assert.Matches("The time is \d+/\d+/\d+ \d+:\d+:\d+\.\.\.", sPage)
+        Assert.Matches("The time is \d{1,2}/\d{1,2}/\d{4} \d{1,2}:\d\d:\d\d [AP]M\.\.\.", sPage)
         Assert.Contains("If you see the time above, ASP.NET is working.", sPage)
         Assert.Equal(Net.HttpStatusCode.Unauthorized, moSite.Http("test.aspx", Nothing).StatusCode)
     End Sub
@@ -108,7 +108,7 @@ Public Class PageTests
     <Fact>
     Public Sub NGB22ReportFillsTheRecordAndItsBranches()
         Dim oPDF = OpenPDF(moSite.Http("NGB22_Report_PDF.aspx?ID=1"), "PDF_OWNER_PASSWORD")
-        Assert.Equal({"POE EDGAR", "111-22-3333", "20120102", "1 Main St, Dover, DE 19901", "O3 SMITH JOHN Commander", "Texas", "1", "DECLINE", FormatCurrency("400000")},
+        Assert.Equal({"POE EDGAR", "111-22-3333", "20120102", "1 Main St, Dover, DE 19901", "O3 SMITH JOHN Commander", "Texas", "1", "DECLINE", "$400,000.00"},
                      {"Block1", "Block3", "Block8B", "Block19", "Block21", "STATE", "SGLI", "COPIES", "Block16_AMT"}.Select(Function(s) Field(oPDF, s)).ToArray())
         oPDF = OpenPDF(moSite.Http("NGB22_Report_PDF.aspx?ID=2"), "PDF_OWNER_PASSWORD")
         Assert.Equal({"2", "REQUEST", ""}, {"SGLI", "COPIES", "Block16_AMT"}.Select(Function(s) Field(oPDF, s)).ToArray())
@@ -176,6 +176,8 @@ Public Class PageTests
     Public Sub DocumentsUploadOpenAndDelete()
         Dim aText() As Byte = Text.Encoding.ASCII.GetBytes("line one" & vbCrLf & "line two")
         Dim aPDF() As Byte = System.IO.File.ReadAllBytes(System.IO.Path.Combine(Site.Root, "001_ASP", "src", "dd0215_Encrypted.pdf"))
+        ' Bigger than nginx keeps in memory, so that it spools the upload to its temp folder.
+        ReDim Preserve aPDF(300000)
         Dim sClosed As String = Upload("Callback=refreshList", aText, "orders.txt", "my orders")
         Assert.Contains("window.opener.refreshList();" & vbCrLf & "window.close();", sClosed)
         Assert.DoesNotContain("window.opener", Upload("AttachedToDocumentID=7&AttachedToDocumentType=DD214&Callback=alert(1)", aPDF, "scan.pdf", ""))

@@ -64,8 +64,6 @@ Public Class Site
     Public Function Http(ByVal sPath As String, Optional ByVal sUser As String = "clerk", Optional ByVal oPost As HttpContent = Nothing) As HttpResponseMessage
         Dim oRequest As New HttpRequestMessage(If(oPost Is Nothing, HttpMethod.Get, HttpMethod.Post), "http://127.0.0.1:" & Port & "/" & sPath)
         oRequest.Content = oPost
-        ' HTTP/1.0: Mono's client misreads nginx's chunked answers of several megabytes.
-        oRequest.Version = New Version(1, 0)
         If sUser IsNot Nothing Then oRequest.Headers.Authorization = New Headers.AuthenticationHeaderValue("Basic", Convert.ToBase64String(Text.Encoding.ASCII.GetBytes(sUser & ":" & sUser)))
         Return moClient.SendAsync(oRequest).Result
     End Function
