@@ -13,15 +13,13 @@ Public Class PageTests
         moSite = oSite
     End Sub
 
-    ' The PDF the page wrote, without the zero bytes after it, opened with its owner password.
+    ' The PDF the page wrote, nothing after its end, opened with its owner password.
     Private Shared Function OpenPDF(ByVal oResponse As HttpResponseMessage, ByVal sOwnerPassword As String) As PdfDocument
         Assert.Equal("application/pdf", oResponse.Content.Headers.ContentType.MediaType)
         ' PDFsharp here needs the font resolver that the PDF4NET stand-in sets up.
         Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(O2S.Components.PDF4NET.PDFDocument).TypeHandle)
-        Dim aData() As Byte = oResponse.Content.ReadAsByteArrayAsync().Result
-        Dim iEnd As Integer = Text.Encoding.ASCII.GetString(aData).LastIndexOf("%%EOF") + 5
-        Dim aPDF(iEnd - 1) As Byte
-        Array.Copy(aData, aPDF, iEnd)
+        Dim aPDF() As Byte = oResponse.Content.ReadAsByteArrayAsync().Result
+        Assert.EndsWith("%%EOF", Text.Encoding.ASCII.GetString(aPDF).TrimEnd())
         Assert.ThrowsAny(Of Exception)(Function() PdfReader.Open(New System.IO.MemoryStream(aPDF), PdfDocumentOpenMode.Modify))
         Return PdfReader.Open(New System.IO.MemoryStream(aPDF), sOwnerPassword, PdfDocumentOpenMode.Modify)
     End Function
@@ -78,7 +76,7 @@ Public Class PageTests
                    "DOE JOHN A", "123456789", New Date(2001, 2, 3), New Date(2010, 5, 1), "JANE DOE", "1 Main St", "Dover", "DE", "199011234",
                    "Item 35 continued", "ROE JANE")
         Dim oResponse = moSite.Http("DD214_Report_PDF.aspx?DD214ID=21&Preview=False")
-        Assert.Equal("attachment; filename=DD214 DOE JOHN A 20100501.pdf", String.Join("", oResponse.Content.Headers.GetValues("content-disposition")))
+        Assert.Equal("attachment; filename=""DD214 DOE JOHN A 20100501.pdf""", String.Join("", oResponse.Content.Headers.GetValues("content-disposition")))
         Dim oPDF = OpenPDF(oResponse, "PDF_OWNER_PASSWORD")
         Assert.Equal({"DOE JOHN A", "123", "45", "6789", "2001", "02", "03", "JANE DOE" & vbCrLf & "1 Main St, Dover, DE  19901-1234", "REFUSED TO SIGN"},
                      {"name", "ssn1", "ssn2", "ssn3", "years12a", "mos12a", "days12a", "relative", "SoldierSignature"}.Select(Function(s) Field(oPDF, s)).ToArray())
@@ -97,7 +95,7 @@ Public Class PageTests
                    "VALUES (31, @p0, @p1, @p2, 1, @p3)", "ROE RICHARD", "987654321", New Date(2011, 6, 7), "O3")
         moSite.Sql("Discharges", "INSERT INTO DD215Corrections VALUES (31, 1, @p0, @p1), (31, 2, @p2, @p3)", "18", "Remarks corrected", "24", "Honorable")
         Dim oResponse = moSite.Http("DD215_Report_PDF.aspx?DD215ID=31&Preview=False")
-        Assert.Equal("attachment; filename=DD215 ROE RICHARD 20110607.pdf", String.Join("", oResponse.Content.Headers.GetValues("content-disposition")))
+        Assert.Equal("attachment; filename=""DD215 ROE RICHARD 20110607.pdf""", String.Join("", oResponse.Content.Headers.GetValues("content-disposition")))
         Dim oPDF = OpenPDF(oResponse, "OWNER_PASSWORD_PLACEHOLDER")
         Assert.Equal({"ROE RICHARD", "987", "65", "4321", "20110607", "18", "Remarks corrected", "24", "Honorable", "yes", "no", "O3"},
                      {"mbr_name", "ssn1", "ssn2", "ssn3", "sep_date", "item1", "corr1", "item2", "corr2", "xcopy6", "xcopy3", "off_grade"}.Select(Function(s) Field(oPDF, s)).ToArray())
@@ -140,6 +138,7 @@ Public Class PageTests
         Assert.Contains("<field sid=""ServiceInThe""><value></value>", sUnknown)
         Assert.Contains("<field sid=""ReserveOfThe""><value></value>", sUnknown)
         Assert.Contains("<check sid=""CopyYes""><value>on</value>", sUnknown)
+        Assert.Contains("<field sid=""NationalGuardOf""><value>CELL332</value>", moSite.Page("NGB22_PureEdge.aspx?NGB22ID=3"))
     End Sub
 
     <Fact>
@@ -187,7 +186,7 @@ Public Class PageTests
             Dim oResponse = moSite.Http("Documents.aspx?Operation=OPEN&DocumentID=" & oCase.Item1)
             Assert.Equal(oCase.Item2, oResponse.Content.ReadAsByteArrayAsync().Result)
             Assert.Equal(oCase.Item3, oResponse.Content.Headers.ContentType.MediaType)
-            Assert.Equal("attachment; filename=" & oCase.Item4, String.Join("", oResponse.Content.Headers.GetValues("content-disposition")))
+            Assert.Equal("attachment; filename=""" & oCase.Item4 & """", String.Join("", oResponse.Content.Headers.GetValues("content-disposition")))
         Next
         Dim sDeleted As String = moSite.Page("Documents.aspx?Operation=DELETE&DocumentID=" & iText & "&Callback=refreshList")
         Assert.Contains("window.opener.refreshList();", sDeleted)

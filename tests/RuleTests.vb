@@ -40,6 +40,8 @@ Public Class RuleTests
         Dim sSecret As String = twStringCrypto.EncryptString("iv", "key", "Data Source=S")
         Assert.NotEqual("Data Source=S", sSecret)
         Assert.Equal("Data Source=S", twStringCrypto.DecryptString("iv", "key", sSecret))
+        ' Calls at the same time with other keys keep their own.
+        Threading.Tasks.Parallel.For(0, 2000, Sub(i) Assert.Equal("Data Source=" & i, twStringCrypto.DecryptString("iv" & i, "key" & i, twStringCrypto.EncryptString("iv" & i, "key" & i, "Data Source=" & i))))
         Dim sPlain As String = IO.Path.GetTempFileName(), sSealed As String = IO.Path.GetTempFileName(), sOpened As String = IO.Path.GetTempFileName()
         IO.File.WriteAllText(sPlain, "%PDF-1.4 template")
         twStringCrypto.EncryptFile(sPlain, sSealed, "Abcdefgh")
@@ -76,7 +78,8 @@ Public Class RuleTests
 
 End Class
 
-' HasAnyRole asks the CMSWebServices database for each role of a comma list in turn.
+' The business objects called directly against the running databases. HasAnyRole asks the
+' CMSWebServices database for each role of a comma list in turn.
 <Collection("Site")>
 Public Class RoleTests
 
@@ -95,6 +98,18 @@ Public Class RoleTests
             Assert.False(oUser.HasAnyRole("Discharges", "Admin, State Clerk"))
             Assert.False(oUser.HasAnyRole("Other", "NGB22 Clerk"))
         End Using
+    End Sub
+
+    ' The constructors that take an ID fetch the record through their business object.
+    <Fact>
+    Public Sub RecordsAreFetchedByTheConstructorsThatTakeAnID()
+        Dim sCN As String = "Server=127.0.0.1," & moSite.SqlPort & ";Database=Discharges;User ID=tests;Password=tests"
+        Environment.SetEnvironmentVariable("DISCHARGES_BO_CN", sCN)
+        Microsoft.Win32.Registry.LocalMachine.CreateSubKey("Software\Discharges").Close()
+        SetApplicationRegistryKey("Discharges", "CNString", EncryptString(sCN.Replace("Server", "Data Source").Replace("Database", "Initial Catalog")))
+        Dim oNGB22 As New NGB22(New User("clerk"), Nothing, 1)
+        Assert.Equal("POE EDGAR", CType(oNGB22.NGB22DataCollection(1), NGB22.NGB22Data).GetProperty("Soldier/Name/Full"))
+        Assert.Equal(0, New DA4836(New User("clerk"), Nothing, 404).DA4836DataCollection.Count)
     End Sub
 
 End Class

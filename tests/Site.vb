@@ -20,15 +20,15 @@ Public Class Site
         Sql("CMSWebServices", "INSERT INTO wsUsers (Login, Name) VALUES (@p0, @p0), (@p1, @p1)", "clerk", "reviewer")
         Sql("CMSWebServices", "INSERT INTO wsUserRoles VALUES (@p0, @p1, @p2), (@p0, @p1, @p3)", "clerk", "Discharges", "DD214 Clerk", "NGB22 Clerk")
         ' Three NGB22 records: Texas/army with SGLI and copies declined; unknown lookups with copies
-        ' requested; and one with neither flag.
+        ' requested; and one in Massachusetts with neither flag.
         Sql("Discharges", "INSERT INTO NGB22 (ID, ""Soldier/Name/Full"", ""Soldier/SSN"", NationalGuardOf, ServiceInThe, ReserveOfThe, " &
             """Soldier/SGLICoverage"", ""Soldier/SGLIAmount"", RequestCopy, EffectiveDate, ""Soldier/Address/Line1"", ""Soldier/Address/City"", " &
             """Soldier/Address/State"", ""Soldier/Address/Zip"", ""AuthorizingOfficer/Name/Full"", ""AuthorizingOfficer/PayGrade/@Code"", " &
             """AuthorizingOfficer/Title"") VALUES (1, @p0, @p1, @p2, @p3, @p4, 1, @p5, 0, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13), " &
             "(2, @p14, @p1, @p15, @p16, @p17, 0, NULL, 1, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL), " &
-            "(3, @p14, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL)",
+            "(3, @p14, NULL, @p18, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL)",
             "POE EDGAR", "111223333", "Texas", "army", "army", "400000", New Date(2012, 1, 2), "1 Main St", "Dover", "DE", "19901",
-            "SMITH JOHN", "O3", "Commander", "ROE RICHARD", "Atlantis", "navy", "marines")
+            "SMITH JOHN", "O3", "Commander", "ROE RICHARD", "Atlantis", "navy", "marines", "Massachusetts")
     End Sub
 
     ' iSqlPort: where the SQL Server stand-in listens; iSettingsPort: the port the settings name.

@@ -506,10 +506,9 @@ Partial Class DD214_Report_PDF
         End With
 
         '
-        '   define memory stream and buffer for the PDF
+        '   define memory stream for the PDF
         '
-        Dim aryBuffer(5000000) As Byte
-        Dim oMemoryStream = New MemoryStream(aryBuffer)
+        Dim oMemoryStream = New MemoryStream()
 
         '
         '   output PDF
@@ -520,9 +519,9 @@ Partial Class DD214_Report_PDF
 
         sPreview = Request.QueryString("Preview")
         If HandleNulls(sPreview).ToLower() = "false" Then
-            Response.AppendHeader("content-disposition", "attachment; filename=" & sFilename)
+            Response.AppendHeader("content-disposition", "attachment; filename=""" & sFilename & """")
         End If
-        Response.BinaryWrite(aryBuffer)
+        Response.BinaryWrite(oMemoryStream.ToArray())
 
         Response.Flush()
         Response.End()

@@ -149,8 +149,7 @@ Partial Public Class DD215_Report_PDF
         oPDF.ProtectFieldsAfterUpdate = True
         '--------------------
 
-        Dim OutFileArray() As Byte = New Byte(5000000) {}
-        oResponseStream = New IO.MemoryStream(OutFileArray)
+        oResponseStream = New IO.MemoryStream()
 
 
         '--------------------------------------------
@@ -228,7 +227,7 @@ Partial Public Class DD215_Report_PDF
         '----
         oPDF.Save(oResponseStream)
 
-        ' Closing the stream leaves OutFileArray readable, since the stream only wraps it.
+        ' Closing the stream leaves its bytes readable through ToArray.
         oResponseStream.Close()
 
         '-------------
@@ -238,10 +237,10 @@ Partial Public Class DD215_Report_PDF
 
         'If the Value equals False, add the header needed to have the file prompted for download
         If modCMSWebServicesGlobals.HandleNulls(sHidden).ToLower = "false" Then
-            Response.AppendHeader("content-disposition", "attachment; filename=" & sTitle)
+            Response.AppendHeader("content-disposition", "attachment; filename=""" & sTitle & """")
 
         End If
-        Response.BinaryWrite(OutFileArray)
+        Response.BinaryWrite(oResponseStream.ToArray())
         Response.Flush()
         ' This ends the request so the page's own markup is not written after the PDF bytes.
         Response.End()

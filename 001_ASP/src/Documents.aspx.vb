@@ -98,7 +98,7 @@ Partial Public Class Documents
         Response.AddHeader("X-Download-Options", "noopen")
 
         'This section writes the binary data to the response
-        Response.AddHeader("content-disposition", "attachment; filename=" & sFileName)
+        Response.AddHeader("content-disposition", "attachment; filename=""" & sFileName & """")
         Response.BinaryWrite(nRow("DocumentData"))
         Response.End()
 

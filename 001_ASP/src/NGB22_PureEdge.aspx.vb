@@ -205,6 +205,8 @@ Public Class NGB22_PureEdge
                 Return "CELL301"
             Case "maryland"
                 Return "CELL302"
+            Case "massachusetts"
+                Return "CELL332"
             Case "michigan"
                 Return "CELL303"
             Case "minnesota"

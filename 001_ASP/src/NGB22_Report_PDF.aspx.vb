@@ -308,13 +308,10 @@ Partial Class NGB22_Report_PDF
         ' saved.
         ouPDF.PasswordProtectFileWithOwnerPassword("PDF_OWNER_PASSWORD")
 
-        ' VB sizes arrays by upper bound, so this buffer holds 5,000,001 bytes. A MemoryStream
-        ' over a fixed array cannot grow, so a PDF larger than that makes Save throw.
-        Dim bytMemStreamBuffer(5000000) As Byte
-        Dim mstmResults As New System.IO.MemoryStream(bytMemStreamBuffer)
+        Dim mstmResults As New System.IO.MemoryStream()
 
         ouPDF.Save(mstmResults)
-        ' Closing the stream leaves bytMemStreamBuffer intact, so the saved bytes can still be
+        ' Closing the stream leaves its bytes readable through ToArray, so they can still be
         ' written below.
         mstmResults.Close()
 
@@ -322,10 +319,10 @@ Partial Class NGB22_Report_PDF
         ' Only a Preview value of "false", in any case, forces a download. Otherwise no
         ' content-disposition is sent and the browser may show the PDF inline.
         If HandleNulls(lsPreview).ToLower = "false" Then
-            Response.AppendHeader("content-disposition", "attachment; filename=" & Filename)
+            Response.AppendHeader("content-disposition", "attachment; filename=""" & Filename & """")
         End If
 
-        Response.BinaryWrite(bytMemStreamBuffer)
+        Response.BinaryWrite(mstmResults.ToArray())
         Response.Flush()
 
         ' Response.End stops the page here, so the empty form markup in the .aspx never follows

@@ -102,17 +102,16 @@ Public Class dd214_continuation_report_pdf
 
         oDR = Nothing
 
-        Dim arrByteContent(5000000) As Byte
-        Dim writer = New IO.MemoryStream(arrByteContent)
+        Dim writer = New IO.MemoryStream()
         oPDF.Save(writer)
         writer.Close()
 
         Dim sPreview As String
         sPreview = Request.QueryString("Preview")
         If HandleNulls(sPreview).ToLower = "false" Then
-            Response.AppendHeader("content-disposition", "attachment; filename=" & sFileName)
+            Response.AppendHeader("content-disposition", "attachment; filename=""" & sFileName & """")
         End If
-        Response.BinaryWrite(arrByteContent)
+        Response.BinaryWrite(writer.ToArray())
         Response.Flush()
         Response.End()
     End Sub

@@ -210,7 +210,7 @@ Module modCMSWebServicesGlobals
 
     Public Function GetApplicationRegistryKey(ByVal sApplication As String, ByVal sKey As String) As String
 
-        Return Registry.LocalMachine.OpenSubKey("Software").OpenSubKey(sApplication).GetValue(sKey).ToString
+        Return Registry.LocalMachine.OpenSubKey("Software")?.OpenSubKey(sApplication)?.GetValue(sKey)?.ToString
 
     End Function
 
@@ -245,7 +245,7 @@ Module modCMSWebServicesGlobals
         sDataSource = ""
         sIntegratedSecurity = ""
         For lCPtr = 0 To sCNVars.Length - 1
-            sCNVar = sCNVars(lCPtr).Split("="c)
+            sCNVar = sCNVars(lCPtr).Split({"="c}, 2)
             ' Keys are trimmed and compared case-insensitively. Values are kept as written,
             ' unknown keys and empty segments are ignored, and a repeated key keeps its last
             ' value.
@@ -314,6 +314,7 @@ Module modCMSWebServicesGlobals
             oCN.Open()
         Catch ex As Exception
             ' Open failures are rewrapped with the original kept as the inner exception.
+            If oCN IsNot Nothing Then oCN.Dispose()
             Throw New Exception("Error opening CMSWebServices connect", ex)
         End Try
 

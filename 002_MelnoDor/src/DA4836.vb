@@ -13,6 +13,7 @@ Public Class DA4836
 
 	Public Sub New(ByRef oCurrentUser As User, ByRef oCN As SqlClient.SqlConnection, ByVal lID As Long)
 		moCurrentUser = oCurrentUser
+		DA4836BO = CreateObject("DischargesBO.DA4836BO")
 		FetchByID(lID)
 	End Sub
 

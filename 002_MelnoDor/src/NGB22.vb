@@ -14,6 +14,7 @@ Public Class NGB22
 
   Public Sub New(ByRef oCurrentUser As User, ByRef oCN As SqlClient.SqlConnection, ByVal lID As Long)
     moCurrentUser = oCurrentUser
+    NGB22BO = CreateObject("DischargesBO.NGB22BO")
     FetchByID(lID)
   End Sub
 

@@ -31,6 +31,7 @@ Public Class PureEdge
 
 		' Read it into the _FormData field
 		_FormData = oSR.ReadToEnd
+		oSR.Close()
 	End Sub
 
 	''' <summary>
@@ -61,6 +62,7 @@ Public Class PureEdge
 			' Fill start and end based on the value delimiter length
 			iStart += sValueDelimiters.Length
 			iEnd = _FormData.IndexOf(sValueDelimiters, iStart) - 1
+			If iEnd < 0 Then Exit While
 
 
 			' Get the data name
@@ -89,7 +91,7 @@ Public Class PureEdge
 	''' <param name="sData">The string to evaluate</param>
 	''' <returns>The evaluated string</returns>
 	Private Function ReplaceSpecialCharacters(ByVal sData As String) As String
-		Dim sReturn As String = sData.Replace("&", "&amp;")
+		Dim sReturn As String = sData.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "&quot;")
 
 		Return sReturn
 	End Function

@@ -5,8 +5,6 @@ Imports System.Convert
 
 Public Class twStringCrypto
 
-    Private Shared moDES As New System.Security.Cryptography.TripleDESCryptoServiceProvider
-
     Public Shared Function EncryptString(ByVal sIV As String, ByVal sKey As String, ByVal AString As String) As String
 
         Try
@@ -37,10 +35,11 @@ Public Class twStringCrypto
                 End If
 
                 Dim ascEncoding As New ASCIIEncoding()
-                moDES.IV = ascEncoding.GetBytes(sIV)
-                moDES.Key = ascEncoding.GetBytes(sKey)
+                Dim oDES As New System.Security.Cryptography.TripleDESCryptoServiceProvider
+                oDES.IV = ascEncoding.GetBytes(sIV)
+                oDES.Key = ascEncoding.GetBytes(sKey)
 
-                oEncryptor = moDES.CreateEncryptor()
+                oEncryptor = oDES.CreateEncryptor()
 
                 Try
                     mStream = New MemoryStream()
@@ -107,12 +106,12 @@ Public Class twStringCrypto
             End If
 
             Dim ascEncoding As New ASCIIEncoding()
-            moDES.IV = ascEncoding.GetBytes(sIV)
-            moDES.Key = ascEncoding.GetBytes(sKey)
+            Dim oDES As New System.Security.Cryptography.TripleDESCryptoServiceProvider
+            oDES.IV = ascEncoding.GetBytes(sIV)
+            oDES.Key = ascEncoding.GetBytes(sKey)
 
             Dim sTemp As String
             Dim lByteCount As Integer
-            Dim lCtr As Integer
             Dim oTemp() As Byte
             Dim mStream As MemoryStream
             Dim DecryptStream As CryptoStream
@@ -122,7 +121,7 @@ Public Class twStringCrypto
             Try
                 mStream = New MemoryStream()
                 Try
-                    Dim oDecryptor As ICryptoTransform = moDES.CreateDecryptor()
+                    Dim oDecryptor As ICryptoTransform = oDES.CreateDecryptor()
 
                     DecryptStream = New CryptoStream(mStream, oDecryptor, CryptoStreamMode.Write)
 
@@ -137,9 +136,7 @@ Public Class twStringCrypto
 
                     mStream.Read(oTemp, 0, lByteCount)
 
-                    For lCtr = 0 To lByteCount - 1
-                        sTemp = sTemp & Chr(oTemp(lCtr))
-                    Next lCtr
+                    sTemp = Encoding.UTF8.GetString(oTemp, 0, lByteCount)
 
                     DecryptString = sTemp
                 Finally
@@ -238,7 +235,7 @@ Public Class twStringCrypto
         ReDim bufferByte(CInt(reader.Length))
         ReDim Preserve bufferByte(encryptStream.Read(bufferByte, 0, CInt(reader.Length)) - 1)
 
-        Dim writer As New System.IO.FileStream(sOutputFilename, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write)
+        Dim writer As New System.IO.FileStream(sOutputFilename, System.IO.FileMode.Create, System.IO.FileAccess.Write)
         writer.Write(bufferByte, 0, bufferByte.Length)
 
         encryptStream.Close()
