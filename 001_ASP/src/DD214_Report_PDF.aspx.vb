@@ -134,11 +134,11 @@ Partial Class DD214_Report_PDF
         With oDD214.Dataset.Tables(0).Rows(0)
             Select Case HandleNulls(.Item("NotAvailableForSignature"))
                 Case "0"
-                    sFullPath = Server.MapPath("dd0214_Encrypted.pdf")
+                    sFullPath = Server.MapPath(DD214_PDF_FILE)
                 Case "1", "2"
-                    sFullPath = Server.MapPath("DD214_NoSignature_Encrypted.pdf")
+                    sFullPath = Server.MapPath(DD214_PDF_FILE_NO_ESIGNATURE)
                 Case Else
-                    sFullPath = Server.MapPath("dd0214_Encrypted.pdf")
+                    sFullPath = Server.MapPath(DD214_PDF_FILE)
             End Select
 
             '

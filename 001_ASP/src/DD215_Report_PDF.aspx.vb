@@ -140,7 +140,7 @@ Partial Public Class DD215_Report_PDF
 
         End If
 
-        Dim sPDFName As String = Server.MapPath("dd0215_Encrypted.pdf")
+        Dim sPDFName As String = Server.MapPath(DD215_PDF_FILE)
         ' The form template is stored encrypted on disk and is decrypted only into memory.
         Dim bPDF As Byte() = twStringCrypto.DecryptFileToByteArray(sPDFName, DD214_FILE_ENCRYPTION_KEY)
         Dim oPDF_Stream As IO.MemoryStream = New IO.MemoryStream(bPDF)

@@ -56,7 +56,7 @@ Public Class NGB22_PureEdge
         If moNGB22.NGB22DataCollection.Count = 0 Then
             Throw New Exception("NGB22, " & lNGB22ID & " not found!")
         End If
-        Dim aTemplateBytes As Byte() = twStringCrypto.DecryptFileToByteArray(Server.MapPath("NGB22_Encrypted.xfdl"), NGB22_FILE_ENCRYPTION_KEY)
+        Dim aTemplateBytes As Byte() = twStringCrypto.DecryptFileToByteArray(Server.MapPath(NGB22_XFDL_FILE), NGB22_FILE_ENCRYPTION_KEY)
         ' moPureEdge is declared WithEvents, so this assignment wires moPureEdge_RequestData.
         ' FillFormFields raises RequestData to get field values.
         moPureEdge = New PureEdge(aTemplateBytes)

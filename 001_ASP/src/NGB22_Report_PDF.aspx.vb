@@ -110,7 +110,7 @@ Partial Class NGB22_Report_PDF
 
         ' The template is decrypted into memory on every request. It is read from the folder this
         ' page lives in.
-        arrFileContents = twStringCrypto.DecryptFileToByteArray(Server.MapPath("NGB22_With_Digital_Signature_Encrypted.pdf"), NGB22_PDF_FILE_ENCRYPTION_KEY)
+        arrFileContents = twStringCrypto.DecryptFileToByteArray(Server.MapPath(NGB22_PDF_FILE), NGB22_PDF_FILE_ENCRYPTION_KEY)
         oMemoryStream = New System.IO.MemoryStream(arrFileContents)
         ouPDF = New MelnoDor.twPDF(oMemoryStream)
 

@@ -44,11 +44,11 @@ Public Class dd214_continuation_report_pdf
         Dim sTemplatePath As String
         Select Case sNotAvailableForSignature
             Case "0"
-                sTemplatePath = Server.MapPath("dd0214c_Encrypted.pdf")
+                sTemplatePath = Server.MapPath(DD214_CONTINUATION_PDF_FILE)
             Case "1", "2"
-                sTemplatePath = Server.MapPath("dd0214c_NoSignature_Encrypted.pdf")
+                sTemplatePath = Server.MapPath(DD214_CONTINUATION_PDF_FILE_NO_ESIGNATURE)
             Case Else
-                sTemplatePath = Server.MapPath("dd0214c_Encrypted.pdf")
+                sTemplatePath = Server.MapPath(DD214_CONTINUATION_PDF_FILE)
         End Select
 
         Dim aOrig As Byte()
