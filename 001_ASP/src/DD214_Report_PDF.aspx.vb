@@ -18,11 +18,11 @@ Partial Class DD214_Report_PDF
         '
         '   check if user has access to this module
         '
-        Dim moUser As User = Me.ClassFactory.CurrentUser
+        Dim oUser As User = Me.ClassFactory.CurrentUser
         Dim sRoles As String
 
         sRoles = "DD214 Clerk,DD214 Reviewer"
-        If Not moUser.HasAnyRole("Discharges", sRoles) Then Throw New Exception("Error - you do not have access to this page!" & vbCrLf & moUser.Login)
+        If Not oUser.HasAnyRole("Discharges", sRoles) Then Throw New Exception("Error - you do not have access to this page!" & vbCrLf & oUser.Login)
 
         '
         '   determine how many reports are being requested

@@ -119,7 +119,7 @@ Partial Public Class DD215_Report_PDF
     '--------------------------------------------------------------------------------
     Private Sub Output215(ByVal lDD215ID As Long)
         Dim oPDF As MelnoDor.twPDF
-        Dim sHidden As String
+        Dim sPreview As String
         Dim oResponseStream As IO.MemoryStream
         Dim oDD215 As DD215
         Dim oDD215Data As DD215.DD215Data
@@ -233,10 +233,10 @@ Partial Public Class DD215_Report_PDF
         '-------------
         'Output File 
         '=============
-        sHidden = CStr(Request.QueryString("Preview"))
+        sPreview = CStr(Request.QueryString("Preview"))
 
         'If the Value equals False, add the header needed to have the file prompted for download
-        If modCMSWebServicesGlobals.HandleNulls(sHidden).ToLower = "false" Then
+        If modCMSWebServicesGlobals.HandleNulls(sPreview).ToLower = "false" Then
             Response.AppendHeader("content-disposition", "attachment; filename=""" & sTitle & """")
 
         End If

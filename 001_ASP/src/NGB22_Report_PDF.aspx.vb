@@ -74,11 +74,8 @@ Partial Class NGB22_Report_PDF
         Dim loCurrentUser As User = ClassFactory.CurrentUser()
         Dim AllowedRoles As String
 
-        Const role1 = "NGB22 Clerk"
-        Const role2 = "NGB22 Reviewer"
-
         ' Both roles go to HasAnyRole as one comma-joined string.
-        AllowedRoles = role1 & "," & role2
+        AllowedRoles = ROLE_DISCHARGES_NGB22_CLERK & "," & ROLE_DISCHARGES_NGB22_REVIEWER
 
         ' The role check runs before anything is written to the response. A user with neither role
         ' gets an exception and no PDF.
@@ -105,16 +102,16 @@ Partial Class NGB22_Report_PDF
             Throw New Exception("NGB22ID of " & NGB22ID.ToString() & " not found!")
         End If
 
-        Dim ouPDF As MelnoDor.twPDF
+        Dim oPDF As MelnoDor.twPDF
         Dim arrFileContents As Byte(), oMemoryStream As System.IO.MemoryStream
 
         ' The template is decrypted into memory on every request. It is read from the folder this
         ' page lives in.
         arrFileContents = twStringCrypto.DecryptFileToByteArray(Server.MapPath(NGB22_PDF_FILE), NGB22_PDF_FILE_ENCRYPTION_KEY)
         oMemoryStream = New System.IO.MemoryStream(arrFileContents)
-        ouPDF = New MelnoDor.twPDF(oMemoryStream)
+        oPDF = New MelnoDor.twPDF(oMemoryStream)
 
-        ouPDF.ProtectFieldsAfterUpdate = True
+        oPDF.ProtectFieldsAfterUpdate = True
 
         'no address for field clerk so first one is what clerk made
         Dim loNGB22Data As NGB22.NGB22Data
@@ -135,7 +132,7 @@ Partial Class NGB22_Report_PDF
             ' The page title is set to the same name the download uses.
             Title = Filename
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_AUTHORITY_REASON, loNGB22Data.GetProperty("DischargeReasons"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_AUTHORITY_REASON, loNGB22Data.GetProperty("DischargeReasons"))
 
             ' Each part is followed by a space only when text has built up so far. For example,
             ' pay grade "O3" gives "O3 <name> <title>". An empty pay grade starts the text at the
@@ -145,172 +142,172 @@ Partial Class NGB22_Report_PDF
             lsAuthorizingOfficerDetails = lsAuthorizingOfficerDetails & loNGB22Data.GetProperty("AuthorizingOfficer/Name/Full")
             If lsAuthorizingOfficerDetails.Length > 0 Then lsAuthorizingOfficerDetails = lsAuthorizingOfficerDetails & " "
             lsAuthorizingOfficerDetails = lsAuthorizingOfficerDetails & loNGB22Data.GetProperty("AuthorizingOfficer/Title")
-            ouPDF.SetFormField(NGB22_PDF_FIELD_AUTHORIZING_OFFICER, lsAuthorizingOfficerDetails)
+            oPDF.SetFormField(NGB22_PDF_FIELD_AUTHORIZING_OFFICER, lsAuthorizingOfficerDetails)
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_AWARDS, loNGB22Data.GetProperty("Awards"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_AWARDS, loNGB22Data.GetProperty("Awards"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_CHARACTER_OF_SERVICE, loNGB22Data.GetProperty("CharacterOfService"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_CHARACTER_OF_SERVICE, loNGB22Data.GetProperty("CharacterOfService"))
 
 
             ' This field, high school and initials are always sent empty; no record value fills
             ' them.
-            ouPDF.SetFormField(NGB22_PDF_FIELD_COLLEGE, "")
+            oPDF.SetFormField(NGB22_PDF_FIELD_COLLEGE, "")
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_COLLEGE_YRS, loNGB22Data.GetProperty("Soldier/CollegeYearsCompleted"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_COLLEGE_YRS, loNGB22Data.GetProperty("Soldier/CollegeYearsCompleted"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_COMMAND_TRANSFERRED, loNGB22Data.GetProperty("TransferredToCommand"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_COMMAND_TRANSFERRED, loNGB22Data.GetProperty("TransferredToCommand"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_COMPONENT, loNGB22Data.GetProperty("Department"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_COMPONENT, loNGB22Data.GetProperty("Department"))
 
             If loNGB22Data.GetProperty("EffectiveDate").Length > 0 Then
-                ouPDF.SetFormField(NGB22_PDF_FIELD_EFFECTIVE_DATE, Format(CDate(loNGB22Data.GetProperty("EffectiveDate")), "yyyyMMdd"))
+                oPDF.SetFormField(NGB22_PDF_FIELD_EFFECTIVE_DATE, Format(CDate(loNGB22Data.GetProperty("EffectiveDate")), "yyyyMMdd"))
             Else
-                ouPDF.SetFormField(NGB22_PDF_FIELD_EFFECTIVE_DATE, "")
+                oPDF.SetFormField(NGB22_PDF_FIELD_EFFECTIVE_DATE, "")
             End If
-            ouPDF.SetFormField(NGB22_PDF_FIELD_HIGH_SCHOOL, "")
+            oPDF.SetFormField(NGB22_PDF_FIELD_HIGH_SCHOOL, "")
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_HIGH_SCHOOL_YRS, loNGB22Data.GetProperty("Soldier/HighSchoolYearsCompleted"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_HIGH_SCHOOL_YRS, loNGB22Data.GetProperty("Soldier/HighSchoolYearsCompleted"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_INITIALS, "")
+            oPDF.SetFormField(NGB22_PDF_FIELD_INITIALS, "")
 
             Dim lsAddress As String = modDischargesGlobals.FormatAddress(loNGB22Data.GetProperty("Soldier/Address/Line1"), _
                                                                                  loNGB22Data.GetProperty("Soldier/Address/City"), _
                                                                                  loNGB22Data.GetProperty("Soldier/Address/State"), _
                                                                                  loNGB22Data.GetProperty("Soldier/Address/Zip"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_MAILING_ADDRESS_AFTER_SEP, lsAddress)
+            oPDF.SetFormField(NGB22_PDF_FIELD_MAILING_ADDRESS_AFTER_SEP, lsAddress)
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_MILITARY_EDUCATION, loNGB22Data.GetProperty("MilitaryEducation"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_MILITARY_EDUCATION, loNGB22Data.GetProperty("MilitaryEducation"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_NET_SERVICE_DAYS, loNGB22Data.GetProperty("Service/Net/Days"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_NET_SERVICE_DAYS, loNGB22Data.GetProperty("Service/Net/Days"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_NET_SERVICE_MOS, loNGB22Data.GetProperty("Service/Net/Months"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_NET_SERVICE_MOS, loNGB22Data.GetProperty("Service/Net/Months"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_NET_SERVICE_YRS, loNGB22Data.GetProperty("Service/Net/Years"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_NET_SERVICE_YRS, loNGB22Data.GetProperty("Service/Net/Years"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_PRIMARY_SPECIALTY, loNGB22Data.GetProperty("PrimarySpecialties"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_PRIMARY_SPECIALTY, loNGB22Data.GetProperty("PrimarySpecialties"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_PRIOR_FED_SERVICE_DAYS, loNGB22Data.GetProperty("Service/PriorFederal/Days"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_PRIOR_FED_SERVICE_DAYS, loNGB22Data.GetProperty("Service/PriorFederal/Days"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_PRIOR_FED_SERVICE_MOS, loNGB22Data.GetProperty("Service/PriorFederal/Months"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_PRIOR_FED_SERVICE_MOS, loNGB22Data.GetProperty("Service/PriorFederal/Months"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_PRIOR_FED_SERVICE_YRS, loNGB22Data.GetProperty("Service/PriorFederal/Years"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_PRIOR_FED_SERVICE_YRS, loNGB22Data.GetProperty("Service/PriorFederal/Years"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_PRIOR_RC_SERVICE_DAYS, loNGB22Data.GetProperty("Service/PriorReserveComponent/Days"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_PRIOR_RC_SERVICE_DAYS, loNGB22Data.GetProperty("Service/PriorReserveComponent/Days"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_PRIOR_RC_SERVICE_MOS, loNGB22Data.GetProperty("Service/PriorReserveComponent/Months"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_PRIOR_RC_SERVICE_MOS, loNGB22Data.GetProperty("Service/PriorReserveComponent/Months"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_PRIOR_RC_SERVICE_YRS, loNGB22Data.GetProperty("Service/PriorReserveComponent/Years"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_PRIOR_RC_SERVICE_YRS, loNGB22Data.GetProperty("Service/PriorReserveComponent/Years"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_REENLISTMENT_ELIGIBILITY, loNGB22Data.GetProperty("ReenlistmentEligibility/@Code"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_REENLISTMENT_ELIGIBILITY, loNGB22Data.GetProperty("ReenlistmentEligibility/@Code"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_REMARKS, loNGB22Data.GetProperty("Remarks"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_REMARKS, loNGB22Data.GetProperty("Remarks"))
 
 
             ' Only "1" and "0" tick the copies field; any other value, including empty, leaves it
             ' blank.
             If loNGB22Data.GetProperty("RequestCopy") = "1" Then
-                ouPDF.SetFormField(NGB22_PDF_FIELD_REQUEST_DECLINE_COPIES, "REQUEST")
+                oPDF.SetFormField(NGB22_PDF_FIELD_REQUEST_DECLINE_COPIES, "REQUEST")
             ElseIf loNGB22Data.GetProperty("RequestCopy") = "0" Then
-                ouPDF.SetFormField(NGB22_PDF_FIELD_REQUEST_DECLINE_COPIES, "DECLINE")
+                oPDF.SetFormField(NGB22_PDF_FIELD_REQUEST_DECLINE_COPIES, "DECLINE")
             Else
-                ouPDF.SetFormField(NGB22_PDF_FIELD_REQUEST_DECLINE_COPIES, "")
+                oPDF.SetFormField(NGB22_PDF_FIELD_REQUEST_DECLINE_COPIES, "")
             End If
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_RESERVE, loNGB22Data.GetProperty("ReserveOfThe"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_RESERVE, loNGB22Data.GetProperty("ReserveOfThe"))
 
             ' The investigation types come first, then a space only if there were any, then the
             ' dates.
             Dim lsSIT As String = loNGB22Data.GetProperty("SecurityInvestigationTypes")
             If lsSIT.Length > 0 Then lsSIT = lsSIT & " "
             lsSIT = lsSIT & loNGB22Data.GetProperty("SecurityInvestigationDates")
-            ouPDF.SetFormField(NGB22_PDF_FIELD_SECURITY, lsSIT)
+            oPDF.SetFormField(NGB22_PDF_FIELD_SECURITY, lsSIT)
 
             If loNGB22Data.GetProperty("Soldier/ServiceObligationTerminationDate").Length > 0 Then
-                ouPDF.SetFormField(NGB22_PDF_FIELD_SERVICE_OBLIGATION_TERM_DATE, Format(CDate(loNGB22Data.GetProperty("Soldier/ServiceObligationTerminationDate")), "yyyyMMdd"))
+                oPDF.SetFormField(NGB22_PDF_FIELD_SERVICE_OBLIGATION_TERM_DATE, Format(CDate(loNGB22Data.GetProperty("Soldier/ServiceObligationTerminationDate")), "yyyyMMdd"))
             Else
-                ouPDF.SetFormField(NGB22_PDF_FIELD_SERVICE_OBLIGATION_TERM_DATE, "")
+                oPDF.SetFormField(NGB22_PDF_FIELD_SERVICE_OBLIGATION_TERM_DATE, "")
             End If
 
             ' Unlike the copies field, this never leaves the field blank. Anything but "1",
             ' including empty, selects "2".
             If HandleNulls(loNGB22Data.GetProperty("Soldier/SGLICoverage")) = "1" Then
-                ouPDF.SetFormField(NGB22_PDF_FIELD_SGLI, "1")
+                oPDF.SetFormField(NGB22_PDF_FIELD_SGLI, "1")
             Else
-                ouPDF.SetFormField(NGB22_PDF_FIELD_SGLI, "2")
+                oPDF.SetFormField(NGB22_PDF_FIELD_SGLI, "2")
             End If
 
             ' IsNumeric keeps FormatCurrency from throwing on empty or text values. The symbol and
             ' separators follow the server's culture, e.g. 400000 becomes "$400,000.00" under
             ' en-US.
             If IsNumeric(loNGB22Data.GetProperty("Soldier/SGLIAmount")) Then
-                ouPDF.SetFormField(NGB22_PDF_FIELD_SGLI_AMOUNT, FormatCurrency(loNGB22Data.GetProperty("Soldier/SGLIAmount")))
+                oPDF.SetFormField(NGB22_PDF_FIELD_SGLI_AMOUNT, FormatCurrency(loNGB22Data.GetProperty("Soldier/SGLIAmount")))
             Else
-                ouPDF.SetFormField(NGB22_PDF_FIELD_SGLI_AMOUNT, "")
+                oPDF.SetFormField(NGB22_PDF_FIELD_SGLI_AMOUNT, "")
             End If
 
             If loNGB22Data.GetProperty("Soldier/DateOfEnlistment").Length > 0 Then
-                ouPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_DATE_OF_ENLISTMENT, Format(CDate(loNGB22Data.GetProperty("Soldier/DateOfEnlistment")), "yyyyMMdd"))
+                oPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_DATE_OF_ENLISTMENT, Format(CDate(loNGB22Data.GetProperty("Soldier/DateOfEnlistment")), "yyyyMMdd"))
             Else
-                ouPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_DATE_OF_ENLISTMENT, "")
+                oPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_DATE_OF_ENLISTMENT, "")
             End If
 
             If loNGB22Data.GetProperty("Soldier/DateOfRank").Length > 0 Then
-                ouPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_DATE_OF_RANK, Format(CDate(loNGB22Data.GetProperty("Soldier/DateOfRank")), "yyyyMMdd"))
+                oPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_DATE_OF_RANK, Format(CDate(loNGB22Data.GetProperty("Soldier/DateOfRank")), "yyyyMMdd"))
             Else
-                ouPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_DATE_OF_RANK, "")
+                oPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_DATE_OF_RANK, "")
             End If
 
             If loNGB22Data.GetProperty("Soldier/DateOfBirth").Length > 0 Then
-                ouPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_DOB, Format(CDate(loNGB22Data.GetProperty("Soldier/DateOfBirth")), "yyyyMMdd"))
+                oPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_DOB, Format(CDate(loNGB22Data.GetProperty("Soldier/DateOfBirth")), "yyyyMMdd"))
             Else
-                ouPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_DOB, "")
+                oPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_DOB, "")
             End If
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_NAME, loNGB22Data.GetProperty("Soldier/Name/Full"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_NAME, loNGB22Data.GetProperty("Soldier/Name/Full"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_PAY_GRADE, loNGB22Data.GetProperty("Soldier/PayGrade/@Code"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_PAY_GRADE, loNGB22Data.GetProperty("Soldier/PayGrade/@Code"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_RANK, loNGB22Data.GetProperty("Soldier/Rank/@Code"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_RANK, loNGB22Data.GetProperty("Soldier/Rank/@Code"))
 
             ' Only a value of exactly 9 characters goes through FormatSSN. Any other length is
             ' written as stored.
             If loNGB22Data.GetProperty("Soldier/SSN").Length = 9 Then
-                ouPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_SSN, modDischargesGlobals.FormatSSN(loNGB22Data.GetProperty("Soldier/SSN")))
+                oPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_SSN, modDischargesGlobals.FormatSSN(loNGB22Data.GetProperty("Soldier/SSN")))
             Else
-                ouPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_SSN, loNGB22Data.GetProperty("Soldier/SSN"))
+                oPDF.SetFormField(NGB22_PDF_FIELD_SOLDIER_SSN, loNGB22Data.GetProperty("Soldier/SSN"))
             End If
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_STATE, loNGB22Data.GetProperty("NationalGuardOf"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_STATE, loNGB22Data.GetProperty("NationalGuardOf"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_STATION, loNGB22Data.GetProperty("Soldier/Organization/Name"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_STATION, loNGB22Data.GetProperty("Soldier/Organization/Name"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_SVC, loNGB22Data.GetProperty("ServiceInThe"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_SVC, loNGB22Data.GetProperty("ServiceInThe"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_TOTAL_SERVICE_FOR_PAY_DAYS, loNGB22Data.GetProperty("Service/TotalPay/Days"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_TOTAL_SERVICE_FOR_PAY_DAYS, loNGB22Data.GetProperty("Service/TotalPay/Days"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_TOTAL_SERVICE_FOR_PAY_MOS, loNGB22Data.GetProperty("Service/TotalPay/Months"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_TOTAL_SERVICE_FOR_PAY_MOS, loNGB22Data.GetProperty("Service/TotalPay/Months"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_TOTAL_SERVICE_FOR_PAY_YRS, loNGB22Data.GetProperty("Service/TotalPay/Years"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_TOTAL_SERVICE_FOR_PAY_YRS, loNGB22Data.GetProperty("Service/TotalPay/Years"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_TOTAL_SERVICE_FOR_RETIRED_PAY_DAYS, loNGB22Data.GetProperty("Service/TotalRetiredPay/Days"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_TOTAL_SERVICE_FOR_RETIRED_PAY_DAYS, loNGB22Data.GetProperty("Service/TotalRetiredPay/Days"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_TOTAL_SERVICE_FOR_RETIRED_PAY_MOS, loNGB22Data.GetProperty("Service/TotalRetiredPay/Months"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_TOTAL_SERVICE_FOR_RETIRED_PAY_MOS, loNGB22Data.GetProperty("Service/TotalRetiredPay/Months"))
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_TOTAL_SERVICE_FOR_RETIRED_PAY_YRS, loNGB22Data.GetProperty("Service/TotalRetiredPay/Years"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_TOTAL_SERVICE_FOR_RETIRED_PAY_YRS, loNGB22Data.GetProperty("Service/TotalRetiredPay/Years"))
 
 
-            ouPDF.SetFormField(NGB22_PDF_FIELD_TYPE_OF_CERTIFICATE, loNGB22Data.GetProperty("TypeOfDischargeCertificate"))
+            oPDF.SetFormField(NGB22_PDF_FIELD_TYPE_OF_CERTIFICATE, loNGB22Data.GetProperty("TypeOfDischargeCertificate"))
 
         End With
 
         ' The owner password is applied only after every field is filled and before the PDF is
         ' saved.
-        ouPDF.PasswordProtectFileWithOwnerPassword("PDF_OWNER_PASSWORD")
+        oPDF.PasswordProtectFileWithOwnerPassword("PDF_OWNER_PASSWORD")
 
         Dim mstmResults As New System.IO.MemoryStream()
 
-        ouPDF.Save(mstmResults)
+        oPDF.Save(mstmResults)
         ' Closing the stream leaves its bytes readable through ToArray, so they can still be
         ' written below.
         mstmResults.Close()

@@ -19,7 +19,7 @@ Public Class Document
 		Dim oCMD As New SqlClient.SqlCommand()
 		Dim oDA As SqlClient.SqlDataAdapter
 
-		oCMD.CommandText = "usp_Documents_Data_SEL"
+		oCMD.CommandText = usp_Documents_Data_SEL
 		oCMD.CommandType = CommandType.StoredProcedure
 		oCMD.Connection = CN
 		oCMD.Parameters.AddWithValue("@DocumentID", lDocumentID)
@@ -39,7 +39,7 @@ Public Class Document
 
 		Dim oCMD As New SqlClient.SqlCommand()
 
-		oCMD.CommandText = "usp_Documents_INS"
+		oCMD.CommandText = usp_Documents_INS
 		oCMD.CommandType = CommandType.StoredProcedure
 		oCMD.Connection = CN
 		oCMD.Parameters.Add("@DocumentID",SqlDbType.Int)
@@ -62,7 +62,7 @@ Public Class Document
 	Public Sub Delete(lDocumentID As Long)
 		Dim oCMD As New SqlClient.SqlCommand()
 
-		oCMD.CommandText = "usp_Documents_DEL"
+		oCMD.CommandText = usp_Documents_DEL
 		oCMD.CommandType = CommandType.StoredProcedure
 		oCMD.Connection = CN
 		oCMD.Parameters.AddWithValue("@DocumentID", lDocumentID)

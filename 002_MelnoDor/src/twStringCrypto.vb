@@ -225,20 +225,20 @@ Public Class twStringCrypto
         decryptor.Key = System.Text.Encoding.ASCII.GetBytes(sKey)
         decryptor.IV = System.Text.Encoding.ASCII.GetBytes(sKey)
 
-        Dim encrypt As System.Security.Cryptography.ICryptoTransform = decryptor.CreateDecryptor()
-        Dim encryptStream As System.Security.Cryptography.CryptoStream
+        Dim decrypt As System.Security.Cryptography.ICryptoTransform = decryptor.CreateDecryptor()
+        Dim decryptStream As System.Security.Cryptography.CryptoStream
         Dim bufferByte() As Byte
 
         Dim reader As New System.IO.FileStream(sInputFilename, System.IO.FileMode.Open, System.IO.FileAccess.Read)
 
-        encryptStream = New System.Security.Cryptography.CryptoStream(reader, encrypt, System.Security.Cryptography.CryptoStreamMode.Read)
+        decryptStream = New System.Security.Cryptography.CryptoStream(reader, decrypt, System.Security.Cryptography.CryptoStreamMode.Read)
         ReDim bufferByte(CInt(reader.Length))
-        ReDim Preserve bufferByte(encryptStream.Read(bufferByte, 0, CInt(reader.Length)) - 1)
+        ReDim Preserve bufferByte(decryptStream.Read(bufferByte, 0, CInt(reader.Length)) - 1)
 
         Dim writer As New System.IO.FileStream(sOutputFilename, System.IO.FileMode.Create, System.IO.FileAccess.Write)
         writer.Write(bufferByte, 0, bufferByte.Length)
 
-        encryptStream.Close()
+        decryptStream.Close()
         reader.Close()
         writer.Close()
 
@@ -252,17 +252,17 @@ Public Class twStringCrypto
         decryptor.Key = System.Text.Encoding.ASCII.GetBytes(sKey)
         decryptor.IV = System.Text.Encoding.ASCII.GetBytes(sKey)
 
-        Dim encrypt As System.Security.Cryptography.ICryptoTransform = decryptor.CreateDecryptor()
-        Dim encryptStream As System.Security.Cryptography.CryptoStream
+        Dim decrypt As System.Security.Cryptography.ICryptoTransform = decryptor.CreateDecryptor()
+        Dim decryptStream As System.Security.Cryptography.CryptoStream
         Dim bufferByte() As Byte
 
         Dim reader As New System.IO.FileStream(sInputFilename, System.IO.FileMode.Open, System.IO.FileAccess.Read)
 
-        encryptStream = New System.Security.Cryptography.CryptoStream(reader, encrypt, System.Security.Cryptography.CryptoStreamMode.Read)
+        decryptStream = New System.Security.Cryptography.CryptoStream(reader, decrypt, System.Security.Cryptography.CryptoStreamMode.Read)
         ReDim bufferByte(CInt(reader.Length))
-        ReDim Preserve bufferByte(encryptStream.Read(bufferByte, 0, CInt(reader.Length)) - 1)
+        ReDim Preserve bufferByte(decryptStream.Read(bufferByte, 0, CInt(reader.Length)) - 1)
 
-        encryptStream.Close()
+        decryptStream.Close()
         reader.Close()
 
         Return bufferByte
