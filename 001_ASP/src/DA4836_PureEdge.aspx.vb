@@ -58,8 +58,7 @@ Public Class DA4836_PureEdge
         Else
 
             moPureEdge = New PureEdge(Server.MapPath(FILE_DA4836_XFDL))
-            Dim sOutput As String = moPureEdge.FillFormFields("@@")
-            Response.Write(sOutput)
+            Response.Write(moPureEdge.FillFormFields("@@"))
 
             Response.Flush()
             ' Ending the response here keeps the page's own HTML markup from being appended after

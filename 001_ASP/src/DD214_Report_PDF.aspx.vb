@@ -154,7 +154,6 @@ Partial Class DD214_Report_PDF
             '
             '   name file
             '
-            sFilename = ""
             sFilename = "DD214 " & HandleNulls(.Item("Name"))
             If HandleNulls(.Item("DateOfSeparation")).Length > 0 Then sFilename &= " " & Format(.Item("DateOfSeparation"), "yyyyMMdd")
             sFilename = sFilename & ".pdf"
@@ -489,14 +488,12 @@ Partial Class DD214_Report_PDF
             '
             '   SERVICE MEMBER SIGNATURE
             '
-            With oDD214.Dataset.Tables(0).Rows(0)
-                Select Case HandleNulls(.Item("NotAvailableForSignature"))
-                    Case "1"
-                        oPDF.SetFormField("SoldierSignature", "NOT AVAILABLE TO SIGN")
-                    Case "2"
-                        oPDF.SetFormField("SoldierSignature", "REFUSED TO SIGN")
-                End Select
-            End With
+            Select Case HandleNulls(.Item("NotAvailableForSignature"))
+                Case "1"
+                    oPDF.SetFormField("SoldierSignature", "NOT AVAILABLE TO SIGN")
+                Case "2"
+                    oPDF.SetFormField("SoldierSignature", "REFUSED TO SIGN")
+            End Select
 
             '
             '   password protect from editing
@@ -544,8 +541,7 @@ Partial Class DD214_Report_PDF
 
     Private Function FormatAddressSingleLine(ByVal sStreetAddress As String, ByVal sCity As String, ByVal sState As String, ByVal sZip As String) As String
 
-        Dim sTmp = FormatAddress(sStreetAddress, sCity, sState, sZip)
-        Return sTmp.Replace(vbCrLf, ", ")
+        Return FormatAddress(sStreetAddress, sCity, sState, sZip).Replace(vbCrLf, ", ")
 
     End Function
 End Class

@@ -1,4 +1,3 @@
-Imports System.Data.OleDb
 Partial Public Class DD215_Report_PDF
     Inherits System.Web.UI.Page
 
@@ -233,7 +232,7 @@ Partial Public Class DD215_Report_PDF
         '-------------
         'Output File 
         '=============
-        sPreview = CStr(Request.QueryString("Preview"))
+        sPreview = Request.QueryString("Preview")
 
         'If the Value equals False, add the header needed to have the file prompted for download
         If modCMSWebServicesGlobals.HandleNulls(sPreview).ToLower = "false" Then

@@ -60,8 +60,7 @@ Public Class NGB22_PureEdge
         ' moPureEdge is declared WithEvents, so this assignment wires moPureEdge_RequestData.
         ' FillFormFields raises RequestData to get field values.
         moPureEdge = New PureEdge(aTemplateBytes)
-        Dim sBuffer As String = moPureEdge.FillFormFields("@@")
-        Response.Write(sBuffer)
+        Response.Write(moPureEdge.FillFormFields("@@"))
         ' Response.End stops the page after the flush, so the page's own HTML markup is never
         ' appended to the form.
         Response.Flush()

@@ -1,5 +1,3 @@
-Imports System.Linq
-
 Partial Class NGB22_Report_PDF
     Inherits System.Web.UI.Page
 

@@ -58,8 +58,7 @@ Public Class dd214_continuation_report_pdf
         oPDF.ProtectFieldsAfterUpdate = True
 
         Dim sFileName As String
-        sFileName = ""
-        sFileName &= "DD214C " & HandleNulls(oDR("Name"))
+        sFileName = "DD214C " & HandleNulls(oDR("Name"))
         If HandleNulls(oDR("DateOfSeparation")).Length > 0 Then
             sFileName &= " " & Format$(oDR("DateOfSeparation"), "yyyyMMdd")
         End If
@@ -89,8 +88,6 @@ Public Class dd214_continuation_report_pdf
 
         oPDF.SetFormField("cont", HandleNulls(oDR("Continuation")))
 
-        oDR = oDD214.Dataset.Tables(0).Rows(0)
-
         Select Case HandleNulls(oDR("NotAvailableForSignature"))
             Case "1"
                 oPDF.SetFormField("SoldierSignature", "NOT AVAILABLE TO SIGN")
@@ -99,8 +96,6 @@ Public Class dd214_continuation_report_pdf
         End Select
 
         oPDF.PasswordProtectFileWithOwnerPassword("<PDF_OWNER_PASSWORD>")
-
-        oDR = Nothing
 
         Dim writer = New IO.MemoryStream()
         oPDF.Save(writer)

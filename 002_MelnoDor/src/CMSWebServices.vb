@@ -1,6 +1,4 @@
-Imports System.Linq
 Imports System.Web
-Imports System.Web.Security
 Imports Microsoft.Win32
 Imports System.Xml
 Imports System.Data

@@ -86,23 +86,15 @@ Public Class ClassFactory
   End Function
 
   Public Function DD215(ByVal lDD215ID As Long) As DD215
-    Dim oDD215 As DD215
-
-    oDD215 = New DD215(CurrentUser(), DischargesConnection(), lDD215ID)
-    Return oDD215
+    Return New DD215(CurrentUser(), DischargesConnection(), lDD215ID)
   End Function
 
   Public Function DD215() As DD215
-    Dim oDD215 As DD215
-
-    oDD215 = New DD215(CurrentUser(), DischargesConnection())
-    Return oDD215
+    Return New DD215(CurrentUser(), DischargesConnection())
   End Function
 
   Public Function Document() As Document
-    Dim oDocument As Document
-    oDocument = New Document(CurrentUser(), DischargesConnection())
-    Return oDocument
+    Return New Document(CurrentUser(), DischargesConnection())
   End Function
 
   Public Function NGB22() As NGB22

@@ -29,8 +29,7 @@ Public Class DD214
 
 	Public Property DD214BO As DischargesBO.DD214BO
 		Get
-			Dim value As DischargesBO.DD214BO = moDD214BO
-			Return value
+			Return moDD214BO
 		End Get
 		Set(value As DischargesBO.DD214BO)
 			moDD214BO = value
@@ -38,8 +37,7 @@ Public Class DD214
 	End Property
 
 	Public Function XMLByIDList(sIDList As String) As String
-		Dim sXML As String = DD214BO.FetchMultipleByID(moCurrentUser.SessionKey, sIDList)
-		Return sXML
+		Return DD214BO.FetchMultipleByID(moCurrentUser.SessionKey, sIDList)
 	End Function
 
 End Class

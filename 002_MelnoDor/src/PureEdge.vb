@@ -91,9 +91,7 @@ Public Class PureEdge
 	''' <param name="sData">The string to evaluate</param>
 	''' <returns>The evaluated string</returns>
 	Private Function ReplaceSpecialCharacters(ByVal sData As String) As String
-		Dim sReturn As String = sData.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "&quot;")
-
-		Return sReturn
+		Return sData.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "&quot;")
 	End Function
 
 End Class

@@ -66,9 +66,6 @@ Public Class twPDF
 
     Public Sub SetFormFieldXFA(ByVal sFieldName As String, ByVal sValue As String)
         Dim oField As XFAField = FindField(sFieldName)
-        Dim lValue As Long
-        Dim dValue As Decimal
-        Dim dtValue As Date
 
         If oField Is Nothing Then
             Throw New Exception("Form field [" & sFieldName & "] not found in document [" & msInputFileName & "]")
@@ -77,18 +74,15 @@ Public Class twPDF
         Select Case oField.ValueType
             Case XFAContentType.[Integer]
                 If IsNumeric(sValue) Then
-                    lValue = CLng(sValue)
-                    oField.Value = lValue
+                    oField.Value = CLng(sValue)
                 End If
             Case XFAContentType.[Decimal], XFAContentType.Float
                 If IsNumeric(sValue) Then
-                    dValue = CDec(sValue)
-                    oField.Value = dValue
+                    oField.Value = CDec(sValue)
                 End If
             Case XFAContentType.[Date]
                 If IsDate(sValue) Then
-                    dtValue = CDate(sValue)
-                    oField.Value = dtValue
+                    oField.Value = CDate(sValue)
                 End If
             Case XFAContentType.[Boolean]
                 If sValue = "1" Or sValue.ToLower() = "true" Then

@@ -110,7 +110,6 @@ Public Class twStringCrypto
             oDES.IV = ascEncoding.GetBytes(sIV)
             oDES.Key = ascEncoding.GetBytes(sKey)
 
-            Dim sTemp As String
             Dim lByteCount As Integer
             Dim oTemp() As Byte
             Dim mStream As MemoryStream
@@ -136,9 +135,7 @@ Public Class twStringCrypto
 
                     mStream.Read(oTemp, 0, lByteCount)
 
-                    sTemp = Encoding.UTF8.GetString(oTemp, 0, lByteCount)
-
-                    DecryptString = sTemp
+                    DecryptString = Encoding.UTF8.GetString(oTemp, 0, lByteCount)
                 Finally
                     Try
                         DecryptStream.Close()
@@ -161,9 +158,7 @@ Public Class twStringCrypto
 
             Dim encoding As New UTF8Encoding
 
-            Dim oBytes() As Byte = MD5.ComputeHash(encoding.GetBytes(sValue))
-
-            GetHash = oBytes
+            GetHash = MD5.ComputeHash(encoding.GetBytes(sValue))
         Catch ex As Exception
             If ex.Source.Substring(0, 1) <> "*" Then ex.Source = "*twStringCrypt.GetHash"
             Throw ex
