@@ -16,11 +16,11 @@ chmod 755 "$run" # started by root, nginx's workers run as nobody and spool bodi
 mkdir -p "$data"
 trap 'kill $(jobs -p) 2>/dev/null; wait; rm -rf "$run"' EXIT
 trap 'exit 0' INT TERM
-mono "$root/stubs/SqlServer/bin/SqlServer.exe" "$SQL_PORT" "$data" "$root/002_MelnoDor/sql" &
-PATH="$root/stubs/vbnc:$PATH" fastcgi-mono-server4 /applications=/:"$root/001_ASP/src" \
+mono "$root/stubs/SqlServer/bin/SqlServer.exe" "$SQL_PORT" "$data" "$root/MelnoDor/sql" &
+PATH="$root/stubs/vbnc:$PATH" fastcgi-mono-server4 /applications=/:"$root/ASP/src" \
   /socket=tcp:127.0.0.1:$FCGI_PORT >"$run/fastcgi.log" 2>&1 &
 sed -e "s|@RUN@|$run|g; s|@PORT@|$PORT|g; s|@FCGI_PORT@|$FCGI_PORT|g" \
-  -e "s|@SITE@|$root/001_ASP/src|g; s|@USERS@|$root/stubs/users|g" "$root/001_ASP/nginx.conf" >"$run/nginx.conf"
+  -e "s|@SITE@|$root/ASP/src|g; s|@USERS@|$root/stubs/users|g" "$root/ASP/nginx.conf" >"$run/nginx.conf"
 nginx -c "$run/nginx.conf" -p "$run" -e "$run/nginx-error.log" &
 echo "Discharges is at http://127.0.0.1:$PORT/test.aspx"
 wait

@@ -174,7 +174,7 @@ Public Class PageTests
     <Fact>
     Public Sub DocumentsUploadOpenAndDelete()
         Dim aText() As Byte = Text.Encoding.ASCII.GetBytes("line one" & vbCrLf & "line two")
-        Dim aPDF() As Byte = System.IO.File.ReadAllBytes(System.IO.Path.Combine(Site.Root, "001_ASP", "src", "dd0215_Encrypted.pdf"))
+        Dim aPDF() As Byte = System.IO.File.ReadAllBytes(System.IO.Path.Combine(Site.Root, "ASP", "src", "dd0215_Encrypted.pdf"))
         ' Bigger than nginx keeps in memory, so that it spools the upload to its temp folder.
         ReDim Preserve aPDF(300000)
         Dim sClosed As String = Upload("Callback=refreshList", aText, "orders.txt", "my orders")

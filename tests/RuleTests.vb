@@ -54,7 +54,7 @@ Public Class RuleTests
 
     <Fact>
     Public Sub PDFFieldsAreSetFlattenedAndSavedToFile()
-        Dim sTemplate As String = IO.Path.Combine(Site.Root, "001_ASP", "src", "dd0214c_Encrypted.pdf")
+        Dim sTemplate As String = IO.Path.Combine(Site.Root, "ASP", "src", "dd0214c_Encrypted.pdf")
         Dim sInput As String = IO.Path.GetTempFileName()
         twStringCrypto.DecryptFile(sTemplate, sInput, DD214_FILE_ENCRYPTION_KEY)
         Dim sOut As String = IO.Path.GetTempFileName()
