@@ -122,7 +122,7 @@ Partial Public Class DD215_Report_PDF
         Dim oResponseStream As IO.MemoryStream
         Dim oDD215 As DD215
         Dim oDD215Data As DD215.DD215Data
-        Dim oCorrections As DD215.DD215CorrectionsData
+        Dim oCorrection As DD215.DD215CorrectionsData
 
         ' The response is cleared and typed as PDF first, so nothing else comes before the binary.
         Response.Clear()
@@ -185,10 +185,10 @@ Partial Public Class DD215_Report_PDF
                 oPDF.SetFormField("sep_date", Format(CDate(.GetProperty("CorrectedSeparationDate")), "yyyyMMdd"))
             End If
 
-            For Each oCorrections In .Corrections()
+            For Each oCorrection In .Corrections()
                 ' @Number picks the field pair, so a correction numbered 2 fills item2 and corr2.
-                oPDF.SetFormField("item" & oCorrections.GetProperty("@Number"), oCorrections.GetProperty("@ItemNumberChanged"))
-                oPDF.SetFormField("corr" & oCorrections.GetProperty("@Number"), oCorrections.GetProperty("."))
+                oPDF.SetFormField("item" & oCorrection.GetProperty("@Number"), oCorrection.GetProperty("@ItemNumberChanged"))
+                oPDF.SetFormField("corr" & oCorrection.GetProperty("@Number"), oCorrection.GetProperty("."))
 
             Next
 

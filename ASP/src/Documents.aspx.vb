@@ -27,7 +27,7 @@ Partial Public Class Documents
 
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim objUser As [User]
+        Dim objUser As User
 
         objUser = ClassFactory.CurrentUser()
         If Not objUser.HasAnyRole("Discharges", "DD214 Clerk,DD214 Reviewer,Admin,NGB22 Clerk,NGB22 Reviewer,State Clerk,Unit Clerk") Then
@@ -105,7 +105,7 @@ Partial Public Class Documents
     End Sub
 
 
-    Private Sub DeleteDocument(ByVal lDocumentID As String)
+    Private Sub DeleteDocument(ByVal sDocumentID As String)
         Dim objDocument As Document
         Dim sScript As String
 
@@ -113,7 +113,7 @@ Partial Public Class Documents
         divDelete.Style("Display") = "block"
 
         objDocument = ClassFactory.Document
-        objDocument.Delete(lDocumentID)
+        objDocument.Delete(sDocumentID)
 
         sScript = "<script language=""javascript"" >" & vbNewLine & _
             "function body_onload() {" & vbNewLine

@@ -71,16 +71,16 @@ Public Class DD215
         End Sub
 
         Public Function Corrections() As Collection
-            Dim oCorrections As DD215CorrectionsData
+            Dim oCorrection As DD215CorrectionsData
             Dim oNode As Xml.XmlNode
 
             If moCorrections Is Nothing Then
                 moCorrections = New Collection
 
                 For Each oNode In moNode.SelectNodes("Corrections/Correction")
-                    oCorrections = New DD215CorrectionsData(moParentXMLDataObject, oNode)
+                    oCorrection = New DD215CorrectionsData(moParentXMLDataObject, oNode)
 
-                    moCorrections.Add(oCorrections)
+                    moCorrections.Add(oCorrection)
                 Next
             End If
 
